@@ -592,7 +592,7 @@ Public Class RWBalanceExport
                             ' debit/credit type ends the whole export. No output file has been
                             ' opened yet at this point.
                             If ValType <> CType(R("Type"), String) Then
-                                me_Callback.MsgBox(1, SStr(safStrings.msg_RWExistedItem, Konto), SAFMsgBoxStyle.Exclamation, "", "", 0)
+                                me_Callback.MsgBox(1, SStr(safStrings.msg_DebitCreditError, Konto), SAFMsgBoxStyle.Exclamation, "", "", 0)
                                 GoTo Done
                             Else
                                 ' Both "," and "." are replaced by the same string before
@@ -739,7 +739,7 @@ ErrHandler:
 
         If me_SAFObject Is Nothing Then GoTo Done
         SAFType = me_SAFObject.SAFType
-        ParamsValue(me_Properties, "FileMask") = SStr(safStrings.msg_FileMask, FileMask, FileMask)
+        ParamsValue(me_Properties, "FileMask") = SStr(safStrings.strXMLFileMask, FileMask, FileMask)
         ' True is returned only when an object was passed in.
         ISAFImportExportNET_SetOptions = True
 Done:
@@ -750,8 +750,9 @@ ErrHandler:
     ''' Default plugin parameters, set once per instance.
     ''' </summary>
     Private Sub Class_Initialize_Renamed()
+        LoadSAFStrings()
         me_Properties = CreateParams()
-        ParamsValue(me_Properties, "FileMask") = SStr(safStrings.msg_FileMask, "", "")
+        ParamsValue(me_Properties, "FileMask") = SStr(safStrings.strXMLFileMask, "", "")
         ParamsValue(me_Properties, "Mode") = "Normal"
         ParamsValue(me_Properties, "ErrResponse") = "Ask"
     End Sub
