@@ -834,7 +834,7 @@ ErrHandler:
         strVal = Replace(strVal, ">", "&gt;")
         strVal = Replace(strVal, """", "&quot;")
         strVal = Replace(strVal, vbCrLf, " ")
-        Check = Convert.ToString(strVal)
+        Check = If(strVal, "")
     End Function
 
     Public Function ImportData(ByVal SAFConnect As ISAFConnect, ByVal FileName As String) As Object Implements ISAFImportExportNET.ImportData
