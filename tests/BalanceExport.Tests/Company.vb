@@ -23,10 +23,18 @@ Friend Class Company
     Public ReadOnly FileName As String = Path.Combine(Folder, "exports\balance")
 
     Public Sub New(ByVal Inserts As String)
+        Execute(File.ReadAllText("schema.sql") & Inserts)
+    End Sub
+
+    ''' <summary>
+    ''' Runs SQL on the database, with Folder bound to $folder.
+    ''' </summary>
+    Public Sub Execute(ByVal Sql As String, Optional ByVal Folder As String = "")
         Using Connection As New SqliteConnection("Data Source=" & Database)
             Connection.Open()
             Using Command = Connection.CreateCommand()
-                Command.CommandText = File.ReadAllText("schema.sql") & Inserts
+                Command.CommandText = Sql
+                Command.Parameters.AddWithValue("$folder", Folder)
                 Command.ExecuteNonQuery()
             End Using
         End Using

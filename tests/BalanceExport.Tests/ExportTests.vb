@@ -42,14 +42,7 @@ Public Class ExportTests
         Assert.False(File.Exists(Company.FileName & ".xml"))
 
         Directory.CreateDirectory(Group)
-        Using Connection As New SqliteConnection("Data Source=" & Company.Database)
-            Connection.Open()
-            Using Command = Connection.CreateCommand()
-                Command.CommandText = "INSERT INTO SAFOPTION VALUES ('Reports', 'RWFolder', $folder)"
-                Command.Parameters.AddWithValue("$folder", Group)
-                Command.ExecuteNonQuery()
-            End Using
-        End Using
+        Company.Execute("INSERT INTO SAFOPTION VALUES ('Reports', 'RWFolder', $folder)", Group)
         File.WriteAllText(Path.Combine(Group, "other.xml"), "<other/>")
         WriteGroupFile(Path.Combine(Group, "company2.xml"),
             "<Kirje><Konto val=""100000""/><TP val=""""/><TT val=""""/><A val=""""/><R val=""""/><Sum liik=""D"" val=""99.25""/></Kirje>" &
