@@ -267,10 +267,9 @@ Public Class RWBalanceExport
                     Case Else
                         boolRow = False
                 End Select
-                ' Any nonzero debit sum takes the debit branch. The credit branch runs only when
-                ' the debit sum is zero, so a group with both sums nonzero gives a single "D"
-                ' record.
-                If CType(.Field("DBA"), Double) Then
+                ' A group with both sums nonzero is written once, as the difference on the larger
+                ' side, so that each group has a single debit or credit record.
+                If CType(.Field("DBA"), Decimal) > CType(.Field("KRA"), Decimal) Then
                     ' If the owner's deal partner option is empty, every group is written.
                     ' Otherwise, groups whose partner equals the owner's own deal partner are
                     ' skipped.
@@ -415,10 +414,10 @@ Public Class RWBalanceExport
 
                         ' Debit totals are added up so they can be compared with credit totals
                         ' once the file is written.
-                        R("Val") = .Field("DBA")
-                        SumD += CType(.Field("DBA"), Decimal)
+                        R("Val") = CType(.Field("DBA"), Decimal) - CType(.Field("KRA"), Decimal)
+                        SumD += CType(.Field("DBA"), Decimal) - CType(.Field("KRA"), Decimal)
                     End If
-                ElseIf CType(.Field("KRA"), Double) Then
+                ElseIf CType(.Field("KRA"), Decimal) > CType(.Field("DBA"), Decimal) Then
                     If strTP = "" Or (strTP <> "" And strTP <> Check(.Field("U_tehingupartner"))) Then
                         'Group changed or first row
                         R = oTab.NewRow()
@@ -506,8 +505,8 @@ Public Class RWBalanceExport
                             End If
                             R("R") = desc
                         End If
-                        R("Val") = .Field("KRA")
-                        SumK += CType(.Field("KRA"), Decimal)
+                        R("Val") = CType(.Field("KRA"), Decimal) - CType(.Field("DBA"), Decimal)
+                        SumK += CType(.Field("KRA"), Decimal) - CType(.Field("DBA"), Decimal)
                     End If
                 End If
                 i2 += 1
@@ -532,6 +531,7 @@ Public Class RWBalanceExport
                 End If
                 reader = New System.IO.StreamReader(ilk)
                 strSrc = reader.ReadToEnd()
+                reader.Close()
                 'Check file type
                 If Mid(strSrc, 46, 30) <> "<!DOCTYPE RWSaldoandmik SYSTEM" Then
                     strSrc = ""
@@ -557,23 +557,23 @@ Public Class RWBalanceExport
                     rhead = "puudub"
                     selNode2 = tmpNode.SelectSingleNode("Konto")
                     If Not (selNode2 Is Nothing) Then
-                        Konto = selNode2.Attributes.GetNamedItem("val").Value
+                        Konto = Check(selNode2.Attributes.GetNamedItem("val").Value)
                     End If
                     selNode2 = tmpNode.SelectSingleNode("TP")
                     If Not (selNode2 Is Nothing) Then
-                        tphead = selNode2.Attributes.GetNamedItem("val").Value
+                        tphead = Check(selNode2.Attributes.GetNamedItem("val").Value)
                     End If
                     selNode2 = tmpNode.SelectSingleNode("TT")
                     If Not (selNode2 Is Nothing) Then
-                        thead = selNode2.Attributes.GetNamedItem("val").Value
+                        thead = Check(selNode2.Attributes.GetNamedItem("val").Value)
                     End If
                     selNode2 = tmpNode.SelectSingleNode("A")
                     If Not (selNode2 Is Nothing) Then
-                        rhead = selNode2.Attributes.GetNamedItem("val").Value
+                        rhead = Check(selNode2.Attributes.GetNamedItem("val").Value)
                     End If
                     selNode2 = tmpNode.SelectSingleNode("R")
                     If Not (selNode2 Is Nothing) Then
-                        desc = selNode2.Attributes.GetNamedItem("val").Value
+                        desc = Check(selNode2.Attributes.GetNamedItem("val").Value)
                     End If
                     selNode2 = tmpNode.SelectSingleNode("Sum")
                     If Not (selNode2 Is Nothing) Then
@@ -581,11 +581,11 @@ Public Class RWBalanceExport
                         ValType = selNode2.Attributes.GetNamedItem("liik").Value
                     End If
                     With oTab
-                        R3 = .Select("Konto='" + Konto +
-                                  "' and TP='" + tphead +
-                                  "' and TT='" + thead +
-                                  "' and A='" + rhead +
-                                  "' and R='" + desc + "'")
+                        R3 = .Select("Konto='" + Replace(Konto, "'", "''") +
+                                  "' and TP='" + Replace(tphead, "'", "''") +
+                                  "' and TT='" + Replace(thead, "'", "''") +
+                                  "' and A='" + Replace(rhead, "'", "''") +
+                                  "' and R='" + Replace(desc, "'", "''") + "'")
                         If R3.Length > 0 Then
                             R = R3(0)
                             ' A merged record with the same five codes but a different

@@ -4,7 +4,8 @@
 Friend Class Company
     ''' <summary>
     ''' Balance 1 of 2025: account 100000 in debit, 200000 in credit with a required partner code taken
-    ''' from the source register, and 300000 in credit. The own company is 1.
+    ''' from the source register, and 300000 in credit from a debit row and a larger credit row. The own
+    ''' company is 1.
     ''' </summary>
     Public Const Balance As String =
         "INSERT INTO BPBALANCE VALUES (1, '2025-12-31');
@@ -12,7 +13,8 @@ Friend Class Company
         INSERT INTO GAREGISTER1 VALUES (1, '800599');
         INSERT INTO BRACCOUNT VALUES (1, '100000', 'N', 'N', 'N', 'N'), (2, '200000', 'N', 'N', 'N', 'Y'), (3, '300000', 'N', 'N', 'N', 'N');
         INSERT INTO BPBALANCEROW VALUES (1, 1, NULL, NULL, NULL, NULL, NULL, 1, 1000, 0),
-            (2, 1, NULL, NULL, NULL, NULL, 1, 2, 0, 500.5), (3, 1, NULL, NULL, NULL, NULL, NULL, 3, 0, 499.5);
+            (2, 1, NULL, NULL, NULL, NULL, 1, 2, 0, 500.5), (3, 1, NULL, NULL, NULL, NULL, NULL, 3, 0, 599.5),
+            (4, 1, NULL, NULL, NULL, NULL, NULL, 3, 100, 0);
         INSERT INTO SAFOPTION VALUES ('Owner', 'GRCompany', '1');"
 
     Public ReadOnly Folder As String = Directory.CreateTempSubdirectory().FullName
