@@ -415,7 +415,7 @@ Public Class RWBalanceExport
                         ' Debit totals are added up so they can be compared with credit totals
                         ' once the file is written.
                         R("Val") = CType(.Field("DBA"), Decimal) - CType(.Field("KRA"), Decimal)
-                        SumD += CType(.Field("DBA"), Decimal) - CType(.Field("KRA"), Decimal)
+                        SumD += CType(R("Val"), Decimal)
                     End If
                 ElseIf CType(.Field("KRA"), Decimal) > CType(.Field("DBA"), Decimal) Then
                     If strTP = "" Or (strTP <> "" And strTP <> Check(.Field("U_tehingupartner"))) Then
@@ -506,7 +506,7 @@ Public Class RWBalanceExport
                             R("R") = desc
                         End If
                         R("Val") = CType(.Field("KRA"), Decimal) - CType(.Field("DBA"), Decimal)
-                        SumK += CType(.Field("KRA"), Decimal) - CType(.Field("DBA"), Decimal)
+                        SumK += CType(R("Val"), Decimal)
                     End If
                 End If
                 i2 += 1
