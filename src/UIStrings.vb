@@ -1,6 +1,6 @@
 Option Compare Text
 Option Explicit On
-Imports Mellaria.SAF.SAFServFunctions
+Imports Mellaria.SAF.ServFunctions
 Imports Mellaria.SAF.SAFTypeLibNET
 ''' <summary>
 ''' Strings are indexed by safStrings and by language. LoadSAFStrings must run before SStr,
