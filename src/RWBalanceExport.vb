@@ -749,7 +749,7 @@ ErrHandler:
     ''' <summary>
     ''' Default plugin parameters, set once per instance.
     ''' </summary>
-    Private Sub Class_Initialize_Renamed()
+    Private Sub Class_Initialize()
         LoadSAFStrings()
         me_Properties = CreateParams()
         ParamsValue(me_Properties, "FileMask") = SStr(safStrings.strXMLFileMask, "", "")
@@ -758,11 +758,11 @@ ErrHandler:
     End Sub
     Public Sub New()
         MyBase.New()
-        Class_Initialize_Renamed()
+        Class_Initialize()
     End Sub
 
 
-    Private Sub Class_Terminate_Renamed()
+    Private Sub Class_Terminate()
         me_Properties = Nothing
         me_SAFObject = Nothing
         RowObject = Nothing
