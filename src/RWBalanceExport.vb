@@ -80,11 +80,7 @@ Public Class RWBalanceExport
         Dim selNode2 As XmlNode
 
         On Error GoTo ErrHandler
-        If IsReference(Selection) Then
-            me_Selection = Selection
-        Else
-            me_Selection = Selection
-        End If
+        me_Selection = Selection
         me_FileName = FileName
         me_SAFObject = SAFObject
         ' SetFilter reads me_SAFObject.Filter when there is no selection, so the object must be
