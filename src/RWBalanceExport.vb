@@ -87,20 +87,20 @@ Public Class RWBalanceExport
         ' assigned first. It is then reloaded as a forward-only set filtered by that selection.
         Call SetFilter()
         me_SAFObject = Nothing
-        strTP = CType(SAFObject.SAFConnect.GetOption(SAFObject.SAFConnect.UserID, "Owner", "DealPartner", "", False), String)
+        strTP = SAFObject.SAFConnect.GetOption(SAFObject.SAFConnect.UserID, "Owner", "DealPartner", "", False)
         me_SAFObject = SAFObject.SAFConnect.Parent.InitObject(SAFObject.SAFType, "", tmpFilter, "", SAFRecordSetType.SAFDynamicForward)
         On Error GoTo ErrHandler
         Call SetFileName()
 
         'Check RWType
-        rwGroupText = CType(SAFObject.SAFConnect.GetUserOption(SAFObject.SAFConnect.UserID, "Reports", "RWExportType", "RWStandard", False), String)
+        rwGroupText = SAFObject.SAFConnect.GetUserOption(SAFObject.SAFConnect.UserID, "Reports", "RWExportType", "RWStandard", False)
         Select Case rwGroupText
             Case "RWStandard" : mRWType = RWTypes.eRWStandard
             Case "RWGroup" : mRWType = RWTypes.eRWGroup
         End Select
 
         If (mRWType = RWTypes.eRWGroup) Then
-            mRWFolder = CType(SAFObject.SAFConnect.GetUserOption(SAFObject.SAFConnect.UserID, "Reports", "RWFolder", "", False), String)
+            mRWFolder = SAFObject.SAFConnect.GetUserOption(SAFObject.SAFConnect.UserID, "Reports", "RWFolder", "", False)
             On Error Resume Next
             ' If the group folder is missing, a message is shown and the export stops before any
             ' query is run.
@@ -112,11 +112,11 @@ Public Class RWBalanceExport
         End If
 
         On Error Resume Next
-        RowObject = CType(me_SAFObject.Field("BPBALANCEROW"), ISAFObject)
+        RowObject = me_SAFObject.Field("BPBALANCEROW")
         Call RowObject.FirstRec()
 
         'Temporary fix
-        rwUserRegNo = CType(RowObject.Field("GRCOMPANY.U_tehingupartner"), String)
+        rwUserRegNo = RowObject.Field("GRCOMPANY.U_tehingupartner")
         ' On Error statements clear Err, so this only reflects the field read above. If the row
         ' object has no GRCOMPANY.U_tehingupartner field, the query uses TPA.Code alone; otherwise
         ' it falls back to the company's partner code when TPA.Code is null.
@@ -515,8 +515,6 @@ Public Class RWBalanceExport
 
         If mRWType = RWTypes.eRWGroup Then
             Dim R3 As DataRow()
-            Dim sum2 As Decimal
-            Dim sum3 As Decimal
 
             Dim filelist As String() = System.IO.Directory.GetFiles(mRWFolder)
             For Each ilk As String In filelist
@@ -594,9 +592,7 @@ Public Class RWBalanceExport
                                 ' Both "," and "." are replaced by the same string before
                                 ' conversion, so sums written with either separator are read
                                 ' alike. Matching sums of the same type are added together.
-                                sum2 = CDec(Replace(Replace(ValSum, ",", Vb6Format(0, ".")), ".", Vb6Format(0, ".")))
-                                sum3 = CDec(R("Val"))
-                                R("Val") = sum2 + sum3
+                                R("Val") = CDec(Replace(Replace(ValSum, ",", Vb6Format(0, ".")), ".", Vb6Format(0, "."))) + CDec(R("Val"))
                             End If
                         Else
                             R = .NewRow()
@@ -619,8 +615,6 @@ Public Class RWBalanceExport
                     rhead = ""
                     ValSum = ""
                     ValType = ""
-                    sum2 = 0
-                    sum3 = 0
                 Next
             Next
         End If
