@@ -56,7 +56,7 @@ Public Class RWBalanceExport
     ''' companies' files, and writes both output files.
     ''' </summary>
     Private Function ISAFImportExportNET_ExportData(ByVal SAFObject As ISAFObject, ByVal Selection As Object, ByVal FileName As String) As Object Implements ISAFImportExportNET.ExportData
-        Dim boolRow, boolUPD, boolAD, boolTTD, boolRD, boolTxtExists As Boolean
+        Dim boolListedAccount, boolUPD, boolAD, boolTTD, boolRD, boolTxtExists As Boolean
         Dim strSrc, strResult, strTP As String
         Dim XMLDoc As XmlDocument
         Dim RootElem As XmlElement
@@ -74,9 +74,9 @@ Public Class RWBalanceExport
         Dim writer2 As System.IO.StreamWriter = Nothing
         Dim strBody As String = ""
         Dim tmpSAFObject As ISAFObject
-        Dim i2, rwNotifyMax As Integer
+        Dim rwProgressStep, rwNotifyMax As Integer
         Dim rwProgressSize As Double
-        Dim tphead, thead, rhead, desc, Konto, ValType, ValSum, rwUserRegNo, RegNumber, RowFilter, rwGroupText As String
+        Dim tpCode, ttCode, aCode, rCode, desc, Konto, ValType, ValSum, rwUserRegNo, RegNumber, RowFilter, rwGroupText As String
         Dim selNode2 As XmlNode
 
         On Error GoTo ErrHandler
@@ -211,11 +211,11 @@ Public Class RWBalanceExport
         On Error GoTo ErrHandler
 
         If RowObject.Count Then
-            ' With 9 rows, each step is 100/10 = 10 percent. i2 starts at 2 and is raised before
-            ' each notify, so the rows report 20 to 100 percent.
+            ' With 9 rows, each step is 100/10 = 10 percent. rwProgressStep starts at 2 and is
+            ' raised before each notify, so the rows report 20 to 100 percent.
             rwProgressSize = 100 / (RowObject.Count + 1)
             rwNotifyMax = RowObject.Count
-            i2 = 2
+            rwProgressStep = 2
         Else
             me_Callback.MsgBox(0, SStr(safStrings.msg_DontExist), SAFMsgBoxStyle.Exclamation, "", "", 0)
             GoTo Done
@@ -259,9 +259,9 @@ Public Class RWBalanceExport
             Do Until .EOF
                 Select Case Convert.ToString(.Field("Code"))
                     Case "157090", "157020", "157010", "157000", "156920", "156910", "156900", "156600", "156500", "156400", "156200", "156000", "155920", "155910", "155900", "155700", "155600", "155500", "155405", "155400", "155300", "155109", "155106", "155101", "155100", "155000", "154000"
-                        boolRow = True
+                        boolListedAccount = True
                     Case Else
-                        boolRow = False
+                        boolListedAccount = False
                 End Select
                 ' A group with both sums nonzero is written once, as the difference on the larger
                 ' side, so that each group has a single debit or credit record.
@@ -281,7 +281,7 @@ Public Class RWBalanceExport
                         R("Konto") = Check(.Field("CODE"))
                         ' For listed accounts, TP is filled only when the R code is "01", whatever
                         ' REQGRCOMPANY says. Other accounts follow REQGRCOMPANY.
-                        If boolRow Then
+                        If boolListedAccount Then
                             If (Convert.ToString(.Field("RCODE")) = "01") Then
                                 'Search for U_tehingupartner
                                 desc = Check(.Field("U_tehingupartner"))
@@ -326,7 +326,7 @@ Public Class RWBalanceExport
                         End If
                         ' The TT code uses the same split: "01" decides it for listed accounts,
                         ' and REQGBREGISTER1 decides it for the rest.
-                        If boolRow Then
+                        If boolListedAccount Then
                             If (Convert.ToString(.Field("RCODE")) = "01") Then
                                 'Search for TT 
                                 desc = Check(.Field("TTCODE"))
@@ -426,7 +426,7 @@ Public Class RWBalanceExport
                         R("Konto") = Check(.Field("CODE"))
                         ' On the credit side, TP is asked for when REQGRCOMPANY is set, or when a
                         ' listed account has R code "01".
-                        If (Convert.ToString(.Field("REQGRCOMPANY")) = "Y") OrElse (Convert.ToString(.Field("RCODE")) = "01" AndAlso boolRow) Then
+                        If (Convert.ToString(.Field("REQGRCOMPANY")) = "Y") OrElse (Convert.ToString(.Field("RCODE")) = "01" AndAlso boolListedAccount) Then
                             'Search for U_tehingupartner
                             desc = Check(.Field("U_tehingupartner"))
                             If desc = "" Then
@@ -444,7 +444,7 @@ Public Class RWBalanceExport
                             End If
                             R("TP") = desc
                         End If
-                        If (Convert.ToString(.Field("REQGBREGISTER1")) = "Y" OrElse (Convert.ToString(.Field("RCODE")) = "01" AndAlso boolRow)) Then
+                        If (Convert.ToString(.Field("REQGBREGISTER1")) = "Y" OrElse (Convert.ToString(.Field("RCODE")) = "01" AndAlso boolListedAccount)) Then
                             'Search for TT 
                             desc = Check(.Field("TTCODE"))
                             If desc = "" Then
@@ -505,25 +505,25 @@ Public Class RWBalanceExport
                         SumK += CType(R("Val"), Decimal)
                     End If
                 End If
-                i2 += 1
+                rwProgressStep += 1
                 If Not (me_Callback.Notify(1, enuSAFNotifies.NotifyProgress,
-                        SStr(safStrings.msg_Export) + Vb6Format(rwProgressSize * (i2 - 1), "###") + " %", Nothing)) Then GoTo Done
+                        SStr(safStrings.msg_Export) + Vb6Format(rwProgressSize * (rwProgressStep - 1), "###") + " %", Nothing)) Then GoTo Done
                 Call .NextRec()
                 .Requery(True, False, False)
             Loop
         End With
 
         If mRWType = RWTypes.eRWGroup Then
-            Dim R3 As DataRow()
+            Dim foundRows As DataRow()
 
             Dim filelist As String() = System.IO.Directory.GetFiles(mRWFolder)
-            For Each ilk As String In filelist
+            For Each filePath As String In filelist
                 ' Option Compare Text makes this extension test case-insensitive, so ".XML" files
                 ' are read too.
-                If Right(ilk, 4) <> ".xml" Then
+                If Right(filePath, 4) <> ".xml" Then
                     Continue For
                 End If
-                reader = New System.IO.StreamReader(ilk)
+                reader = New System.IO.StreamReader(filePath)
                 strSrc = reader.ReadToEnd()
                 reader.Close()
                 'Check file type
@@ -545,29 +545,29 @@ Public Class RWBalanceExport
                     ' Elements missing from a merged record default to "puudub". This matches how
                     ' the output omits "puudub" elements, so such records key onto local rows that
                     ' hold the placeholder.
-                    tphead = "puudub"
-                    thead = "puudub"
-                    desc = "puudub"
-                    rhead = "puudub"
+                    tpCode = "puudub"
+                    ttCode = "puudub"
+                    rCode = "puudub"
+                    aCode = "puudub"
                     selNode2 = tmpNode.SelectSingleNode("Konto")
                     If Not (selNode2 Is Nothing) Then
                         Konto = Check(selNode2.Attributes.GetNamedItem("val").Value)
                     End If
                     selNode2 = tmpNode.SelectSingleNode("TP")
                     If Not (selNode2 Is Nothing) Then
-                        tphead = Check(selNode2.Attributes.GetNamedItem("val").Value)
+                        tpCode = Check(selNode2.Attributes.GetNamedItem("val").Value)
                     End If
                     selNode2 = tmpNode.SelectSingleNode("TT")
                     If Not (selNode2 Is Nothing) Then
-                        thead = Check(selNode2.Attributes.GetNamedItem("val").Value)
+                        ttCode = Check(selNode2.Attributes.GetNamedItem("val").Value)
                     End If
                     selNode2 = tmpNode.SelectSingleNode("A")
                     If Not (selNode2 Is Nothing) Then
-                        rhead = Check(selNode2.Attributes.GetNamedItem("val").Value)
+                        aCode = Check(selNode2.Attributes.GetNamedItem("val").Value)
                     End If
                     selNode2 = tmpNode.SelectSingleNode("R")
                     If Not (selNode2 Is Nothing) Then
-                        desc = Check(selNode2.Attributes.GetNamedItem("val").Value)
+                        rCode = Check(selNode2.Attributes.GetNamedItem("val").Value)
                     End If
                     selNode2 = tmpNode.SelectSingleNode("Sum")
                     If Not (selNode2 Is Nothing) Then
@@ -575,13 +575,13 @@ Public Class RWBalanceExport
                         ValType = selNode2.Attributes.GetNamedItem("liik").Value
                     End If
                     With oTab
-                        R3 = .Select("Konto='" + Replace(Konto, "'", "''") +
-                                  "' and TP='" + Replace(tphead, "'", "''") +
-                                  "' and TT='" + Replace(thead, "'", "''") +
-                                  "' and A='" + Replace(rhead, "'", "''") +
-                                  "' and R='" + Replace(desc, "'", "''") + "'")
-                        If R3.Length > 0 Then
-                            R = R3(0)
+                        foundRows = .Select("Konto='" + Replace(Konto, "'", "''") +
+                                  "' and TP='" + Replace(tpCode, "'", "''") +
+                                  "' and TT='" + Replace(ttCode, "'", "''") +
+                                  "' and A='" + Replace(aCode, "'", "''") +
+                                  "' and R='" + Replace(rCode, "'", "''") + "'")
+                        If foundRows.Length > 0 Then
+                            R = foundRows(0)
                             ' A merged record with the same five codes but a different
                             ' debit/credit type ends the whole export. No output file has been
                             ' opened yet at this point.
@@ -597,10 +597,10 @@ Public Class RWBalanceExport
                         Else
                             R = .NewRow()
                             R("Konto") = Konto
-                            R("TT") = thead
-                            R("TP") = tphead
-                            R("A") = rhead
-                            R("R") = desc
+                            R("TT") = ttCode
+                            R("TP") = tpCode
+                            R("A") = aCode
+                            R("R") = rCode
                             R("Val") = CDbl(Replace(Replace(ValSum, ",", Vb6Format(0, ".")), ".", Vb6Format(0, ".")))
                             R("Type") = ValType
                             .Rows.Add(R)
@@ -609,10 +609,10 @@ Public Class RWBalanceExport
                     ' The key values are reset for every record so that a record lacking Konto or
                     ' Sum doesn't reuse the previous record's values.
                     Konto = ""
-                    desc = ""
-                    thead = ""
-                    tphead = ""
-                    rhead = ""
+                    rCode = ""
+                    ttCode = ""
+                    tpCode = ""
+                    aCode = ""
                     ValSum = ""
                     ValType = ""
                 Next
@@ -661,9 +661,9 @@ Public Class RWBalanceExport
                    + Convert.ToString(.Item("Type")) + vbTab _
                    + If(Convert.ToString(.Item("Type")) = "D", Convert.ToString(.Item("Val")), "0") + vbTab _
                    + If(Convert.ToString(.Item("Type")) = "D", "0", Convert.ToString(.Item("Val"))))
-                    i2 += 1
+                    rwProgressStep += 1
                     If Not (me_Callback.Notify(1, enuSAFNotifies.NotifyProgress,
-                            SStr(safStrings.msg_sav) + Vb6Format(rwProgressSize * (i2 - rwNotifyMax - 1), "###") + " %", Nothing)) Then GoTo Done
+                            SStr(safStrings.msg_sav) + Vb6Format(rwProgressSize * (rwProgressStep - rwNotifyMax - 1), "###") + " %", Nothing)) Then GoTo Done
                 End With
             Next
         End With
